@@ -476,9 +476,9 @@ Class MainWindow
             Dim dict As New Dictionary(Of String, String)
 
             For Each line In lines
-                ' Only lines with exactly one '=' are kept, so a value that itself contains '=' is
-                ' skipped. A repeated key keeps its last value.
-                Dim parts = line.Split("="c)
+                ' Each line is split at its first '=' only, so a value keeps any '=' of its own.
+                ' Lines with no '=' are skipped. A repeated key keeps its last value.
+                Dim parts = line.Split("="c, 2)
                 If parts.Length = 2 Then
                     dict(parts(0)) = parts(1)
                 End If
