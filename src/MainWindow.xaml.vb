@@ -402,6 +402,11 @@ Class MainWindow
 
     Private Sub SaveImage()
 
+        If String.IsNullOrEmpty(loadfilename) Then
+            MessageBox.Show("前景画像を読み込んでください。")
+            Return
+        End If
+
         _view.IsExporting = True
         ' The guide is hidden and export mode set only for the capture, and the previous state is
         ' restored after saving.
@@ -624,6 +629,11 @@ Class MainWindow
             Return
         End If
 
+        If String.IsNullOrEmpty(loadfilename) Then
+            MessageBox.Show("前景画像を読み込んでください。")
+            Return
+        End If
+
         btnStartRender.IsEnabled = False
         Dim savePath As String = Path.GetDirectoryName(loadfilename) & "\" & Path.GetFileNameWithoutExtension(loadfilename) & "_3Danim.mov"
 
@@ -668,7 +678,9 @@ Class MainWindow
 
                     Dim rtb As New RenderTargetBitmap(1920, 1080, 96, 96, PixelFormats.Pbgra32)
                     rtb.Render(_view) ' 注意: IsExporting=Trueなので背景透過が出ます
-                    rtb.CopyPixels(pixelData, 1920 * 4, 0)
+                    ' FFmpeg reads "bgra" as straight alpha, so the premultiplied Pbgra32 pixels are converted to Bgra32.
+                    Dim straight As New FormatConvertedBitmap(rtb, PixelFormats.Bgra32, Nothing, 0)
+                    straight.CopyPixels(pixelData, 1920 * 4, 0)
 
                     input.Write(pixelData, 0, pixelData.Length)
                 Next
