@@ -89,8 +89,8 @@ Public Class HomographyView
             End Using
             geo.Freeze()
 
-            Dim visualBrush = New DrawingBrush(New GeometryDrawing(Brushes.Black, Nothing, geo))
-            dc.PushOpacityMask(visualBrush)
+            Dim maskBrush = New DrawingBrush(New GeometryDrawing(Brushes.Black, Nothing, geo))
+            dc.PushOpacityMask(maskBrush)
 
             ' Aliased clip edges keep faint seams from showing between neighbouring triangles.
             ' This also applies to the guide.

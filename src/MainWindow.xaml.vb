@@ -162,25 +162,25 @@ Class MainWindow
             sldBRX.Value = newpts(3).X : sldBRY.Value = newpts(3).Y
         Else
             ' Manual mode
-            Dim scurr(3) As Point
-            scurr(0) = New Point(sldTLX.Value, sldTLY.Value)
-            scurr(1) = New Point(sldTRX.Value, sldTRY.Value)
-            scurr(2) = New Point(sldBLX.Value, sldBLY.Value)
-            scurr(3) = New Point(sldBRX.Value, sldBRY.Value)
+            Dim corners(3) As Point
+            corners(0) = New Point(sldTLX.Value, sldTLY.Value)
+            corners(1) = New Point(sldTRX.Value, sldTRY.Value)
+            corners(2) = New Point(sldBLX.Value, sldBLY.Value)
+            corners(3) = New Point(sldBRX.Value, sldBRY.Value)
 
             ' Manual mode scales the four handles about their average point, then shifts them.
             ' With X corners at 460 and 1460 and a scale of 150%, centerX is 960 and the TL corner
             ' moves to 960 + (460 - 960) * 1.5 = 210, before adding tx.
-            Dim centerX = (scurr(0).X + scurr(1).X + scurr(2).X + scurr(3).X) / 4
-            Dim centerY = (scurr(0).Y + scurr(1).Y + scurr(2).Y + scurr(3).Y) / 4
+            Dim centerX = (corners(0).X + corners(1).X + corners(2).X + corners(3).X) / 4
+            Dim centerY = (corners(0).Y + corners(1).Y + corners(2).Y + corners(3).Y) / 4
             Dim scale As Double = sldScale2.Value / 100.0
             Dim tx As Double = sldPosX2.Value
             Dim ty As Double = sldPosY2.Value
 
             For i As Integer = 0 To 3
-                Dim startX = centerX + (scurr(i).X - centerX) * scale
-                Dim startY = centerY + (scurr(i).Y - centerY) * scale
-                newpts(i) = New Point(startX + tx, startY + ty)
+                Dim scaledX = centerX + (corners(i).X - centerX) * scale
+                Dim scaledY = centerY + (corners(i).Y - centerY) * scale
+                newpts(i) = New Point(scaledX + tx, scaledY + ty)
             Next
         End If
 
@@ -199,16 +199,16 @@ Class MainWindow
         Dim ax = 960.0
         Dim ay = 540.0
         Dim d = 1500.0 ' 遠近感の強さ
-        Dim scrw = 1920.0
-        Dim scrh = 1080.0
+        Dim imgw = 1920.0
+        Dim imgh = 1080.0
 
         If Not _view.ForegroundSource Is Nothing Then
-            scrw = _view.ForegroundSource.PixelWidth
-            scrh = _view.ForegroundSource.PixelHeight
+            imgw = _view.ForegroundSource.PixelWidth
+            imgh = _view.ForegroundSource.PixelHeight
         End If
 
-        Dim halfW As Double = scrw / 2
-        Dim halfH As Double = scrh / 2
+        Dim halfW As Double = imgw / 2
+        Dim halfH As Double = imgh / 2
 
         ' 初期状態の4頂点 (Z=0平面)
         Dim pts(3) As Point3D
@@ -410,7 +410,7 @@ Class MainWindow
         _view.IsExporting = True
         ' The guide is hidden and export mode set only for the capture, and the previous state is
         ' restored after saving.
-        Dim ori = _view.ShowGuide
+        Dim originalGuide = _view.ShowGuide
         _view.ShowGuide = False
 
         ' 2. Viewを再描画させるために、強制的に描画更新をかける
@@ -439,7 +439,7 @@ Class MainWindow
 
         ' 設定も同時に保存
         SaveSettings(settingsPath)
-        _view.ShowGuide = ori
+        _view.ShowGuide = originalGuide
         _view.IsExporting = False
         _view.Invalidate() ' または描画更新処理
 
