@@ -155,7 +155,7 @@ Class MainWindow
             ' the corner sliders so the Manual tab starts from the same quad.
             newpts = Calculate3DPoints()
 
-            ' Step 2: Update 2D sliders (TL, TR, BL, BR)
+            ' Update 2D sliders (TL, TR, BL, BR)
             sldTLX.Value = newpts(0).X : sldTLY.Value = newpts(0).Y
             sldTRX.Value = newpts(1).X : sldTRY.Value = newpts(1).Y
             sldBLX.Value = newpts(2).X : sldBLY.Value = newpts(2).Y
@@ -194,7 +194,7 @@ Class MainWindow
     ''' rectangle is used.
     ''' </summary>
     Private Function Calculate3DPoints() As Point()
-        ' --- 3D Perspective Calculation (Step 1) ---
+        ' --- 3D Perspective Calculation ---
         ' 中心座標
         Dim ax = 960.0
         Dim ay = 540.0
@@ -413,10 +413,10 @@ Class MainWindow
         Dim originalGuide = _view.ShowGuide
         _view.ShowGuide = False
 
-        ' 2. Viewを再描画させるために、強制的に描画更新をかける
+        ' Viewを再描画させるために、強制的に描画更新をかける
         _view.Invalidate()
 
-        ' 3. UIの描画処理が完了するのを待つ（重要：これをしないとガイドが写る場合があります）
+        ' UIの描画処理が完了するのを待つ（重要：これをしないとガイドが写る場合があります）
         _view.Dispatcher.Invoke(Sub()
                                 End Sub, Windows.Threading.DispatcherPriority.Render)
 
